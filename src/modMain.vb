@@ -1,7 +1,7 @@
 Module modMain
 
     Public Sub Main(ByVal sArgs() As String)
-
+        Application.Run(New frmSQLLogin())
 
     End Sub
 
