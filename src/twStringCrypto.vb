@@ -308,10 +308,10 @@ Public Class twStringCrypto
 
         ' Print the contents of the decrypted file.
         ReDim sInputData(CInt(fsInput.Length))
-        cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length))
+        ReDim Preserve sInputData(cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length)) - 1)
 
         Dim fsEncrypted As New FileStream(sOutputFilename, _
-            FileMode.OpenOrCreate, FileAccess.Write)
+            FileMode.Create, FileAccess.Write)
         fsEncrypted.Write(sInputData, 0, sInputData.Length)
 
         cryptostreamDecr.Close()
@@ -359,7 +359,7 @@ Public Class twStringCrypto
 
         ' Print the contents of the decrypted file.
         ReDim sInputData(CInt(fsInput.Length))
-        cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length))
+        ReDim Preserve sInputData(cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length)) - 1)
 
         cryptostreamDecr.Close()
         fsInput.Close()
