@@ -22,13 +22,14 @@ Public Class frmSQLLoginTests
     <Fact>
     Public Sub Main_OpensTheLoginWindow()
         Dim sTitle As String = ""
-        Dim oIdle As EventHandler = Sub()
-                                        sTitle = Application.OpenForms(0).Text
-                                        Application.OpenForms(0).Close()
-                                    End Sub
+        Dim oIdle As EventHandler = Nothing
+        oIdle = Sub()
+                    RemoveHandler Application.Idle, oIdle
+                    sTitle = Application.OpenForms(0).Text
+                    Application.OpenForms(0).Close()
+                End Sub
         AddHandler Application.Idle, oIdle
         GetType(frmSQLLogin).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}})
-        RemoveHandler Application.Idle, oIdle
         Assert.Equal("Set SQL Server Login for CMSWebServices Applications", sTitle)
     End Sub
 
