@@ -130,7 +130,7 @@ Public Class frmSQLLogin
         If strDecrypted.Trim.Length > 0 Then
             astrArguments = strDecrypted.Split(";"c)
             For lngCounter As Integer = 0 To astrArguments.Count - 1
-                astrParameters = astrArguments(lngCounter).Split("="c)
+                astrParameters = astrArguments(lngCounter).Split(New Char() {"="c}, 2)
                 Select Case astrParameters(0).Trim.ToUpper
                     Case "DATA SOURCE"
                         txtServer.Text = astrParameters(1)

@@ -39,7 +39,7 @@ Public Module modCMSWebServicesGlobals
         'Assume Provider=SQLOLEDB
 
         For lLoop = 0 To asParts.Length() - 1
-            asSubParts = (asParts(CInt(lLoop))).Split("="c)
+            asSubParts = (asParts(CInt(lLoop))).Split(New Char() {"="c}, 2)
             Select Case asSubParts(0).Trim().ToUpper()
                 Case "INITIAL CATALOG"
                     sDatabase = asSubParts(1)

@@ -31,12 +31,10 @@ Public Class twStringCrypto
             End If
 
             Dim utf8 As ASCIIEncoding = New ASCIIEncoding
-            moDES.IV = utf8.GetBytes(sIV)
-            moDES.Key = utf8.GetBytes(sKey)
 
             'Crypto functions require stream objects
             Dim DESEncrypt As System.Security.Cryptography.ICryptoTransform _
-                = moDES.CreateEncryptor()
+                = moDES.CreateEncryptor(utf8.GetBytes(sKey), utf8.GetBytes(sIV))
             Dim ms As MemoryStream
             Dim cs As CryptoStream
             Dim sw As StreamWriter
@@ -134,8 +132,6 @@ Public Class twStringCrypto
         End If
 
         utf8 = New ASCIIEncoding
-        moDES.IV = utf8.GetBytes(sIV)
-        moDES.Key = utf8.GetBytes(sKey)
 
         'Convert base64 String to byte array
         Dim dataToDecrypt() As Byte = Convert.FromBase64String(AString)
@@ -146,7 +142,7 @@ Public Class twStringCrypto
         Try
             msDecrypt = New MemoryStream
             Try
-                Dim DESDecrypt As ICryptoTransform = moDES.CreateDecryptor()
+                Dim DESDecrypt As ICryptoTransform = moDES.CreateDecryptor(utf8.GetBytes(sKey), utf8.GetBytes(sIV))
                 csDecrypt = New CryptoStream(msDecrypt, DESDecrypt, _
                                           CryptoStreamMode.Write)
 
@@ -162,11 +158,8 @@ Public Class twStringCrypto
                 msDecrypt.Read(dataToDecrypt, 0, iLength)
 
                 Dim strResult As String
-                Dim iLp As Integer
 
-                For iLp = 0 To iLength - 1
-                    strResult = strResult & Chr(dataToDecrypt(iLp))
-                Next
+                strResult = Encoding.UTF8.GetString(dataToDecrypt, 0, iLength)
 
                 Return strResult
             Finally
@@ -230,6 +223,10 @@ Public Class twStringCrypto
             ByVal sOutputFilename As String, _
             ByVal sKey As String)
 
+        If sKey.Length <> 8 Then
+            Throw New Exception("Key should be 8 characters long!")
+        End If
+
         ' Create the file streams to handle the input and output files.
         Dim fsInput As New FileStream(sInputFilename, _
             FileMode.Open, FileAccess.Read)
@@ -239,9 +236,6 @@ Public Class twStringCrypto
         ' set the key (password) and IV (seed vector) values based
         ' on the 8 character string passed into the function.
         Dim DES As New System.Security.Cryptography.DESCryptoServiceProvider
-        If sKey.Length <> 8 Then
-            Throw New Exception("Key should be 8 characters long!")
-        End If
         DES.Key = System.Text.Encoding.ASCII.GetBytes(sKey)
         DES.IV = System.Text.Encoding.ASCII.GetBytes(sKey)
 
@@ -308,14 +302,17 @@ Public Class twStringCrypto
 
         ' Print the contents of the decrypted file.
         ReDim sInputData(CInt(fsInput.Length))
-        ReDim Preserve sInputData(cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length)) - 1)
+        Try
+            ReDim Preserve sInputData(cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length)) - 1)
+        Finally
+            fsInput.Close()
+        End Try
 
         Dim fsEncrypted As New FileStream(sOutputFilename, _
             FileMode.Create, FileAccess.Write)
         fsEncrypted.Write(sInputData, 0, sInputData.Length)
 
         cryptostreamDecr.Close()
-        fsInput.Close()
         fsEncrypted.Close()
 
 
@@ -359,10 +356,13 @@ Public Class twStringCrypto
 
         ' Print the contents of the decrypted file.
         ReDim sInputData(CInt(fsInput.Length))
-        ReDim Preserve sInputData(cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length)) - 1)
+        Try
+            ReDim Preserve sInputData(cryptostreamDecr.Read(sInputData, 0, CInt(fsInput.Length)) - 1)
+        Finally
+            fsInput.Close()
+        End Try
 
         cryptostreamDecr.Close()
-        fsInput.Close()
 
         Return sInputData
     End Function

@@ -20,6 +20,7 @@ Public Class modCMSWebServicesGlobalsTests
     Public Sub ConvertToSQLConnectionString_TakesBothBuildersStrings()
         Assert.Equal("Server=db1;Database=DA21;User ID=sa;Password=Secret1", ConvertToSQLConnectionString(CreateSQLAuthenticationConnectionString("db1", "DA21", "sa", "Secret1")))
         Assert.Equal("Server=db1;Database=DA21;Integrated Security=SSPI", ConvertToSQLConnectionString(CreateWindowsAuthenticationConnectionString("db1", "DA21")))
+        Assert.Equal("Server=db1;Database=DA21;User ID=sa;Password=Se=cret1", ConvertToSQLConnectionString(CreateSQLAuthenticationConnectionString("db1", "DA21", "sa", "Se=cret1")))
     End Sub
 
     <Fact>
@@ -58,6 +59,28 @@ Public Class CryptoTests
 
         Assert.NotEqual("Secret text", sCipher)
         Assert.Equal("Secret text", twStringCrypto.DecryptString("iv", "a key of mine", sCipher))
+        Assert.Equal("Grüße €", twStringCrypto.DecryptString("iv", "a key of mine", twStringCrypto.EncryptString("iv", "a key of mine", "Grüße €")))
+    End Sub
+
+    <Fact>
+    Public Sub StringCrypto_KeepsEachCallersKeyWhenThreadsRunAtOnce()
+        Dim asKeys() As String = {"key one", "key two"}
+        Dim asCiphers() As String = asKeys.Select(Function(sKey) twStringCrypto.EncryptString("iv", sKey, "Secret text")).ToArray()
+        Dim iWrong As Integer = 0
+        Dim aoThreads() As Threading.Thread = Enumerable.Range(0, 2).Select(Function(iKey) New Threading.Thread(
+            Sub()
+                For iLp As Integer = 1 To 10000
+                    Try
+                        If twStringCrypto.EncryptString("iv", asKeys(iKey), "Secret text") <> asCiphers(iKey) OrElse twStringCrypto.DecryptString("iv", asKeys(iKey), asCiphers(iKey)) <> "Secret text" Then Threading.Interlocked.Increment(iWrong)
+                    Catch ex As Exception
+                        Threading.Interlocked.Increment(iWrong)
+                    End Try
+                Next
+            End Sub)).ToArray()
+
+        Array.ForEach(aoThreads, Sub(oThread) oThread.Start())
+        Array.ForEach(aoThreads, Sub(oThread) oThread.Join())
+        Assert.Equal(0, iWrong)
     End Sub
 
     <Fact>
