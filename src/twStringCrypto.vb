@@ -30,11 +30,11 @@ Public Class twStringCrypto
                 Loop
             End If
 
-            Dim utf8 As ASCIIEncoding = New ASCIIEncoding
+            Dim ascii As ASCIIEncoding = New ASCIIEncoding
 
             'Crypto functions require stream objects
             Dim DESEncrypt As System.Security.Cryptography.ICryptoTransform _
-                = moDES.CreateEncryptor(utf8.GetBytes(sKey), utf8.GetBytes(sIV))
+                = moDES.CreateEncryptor(ascii.GetBytes(sKey), ascii.GetBytes(sIV))
             Dim ms As MemoryStream
             Dim cs As CryptoStream
             Dim sw As StreamWriter
@@ -109,7 +109,7 @@ Public Class twStringCrypto
                                          ByVal sKey As String, _
                                          ByVal AString As String) As String
 
-        Dim utf8 As ASCIIEncoding
+        Dim ascii As ASCIIEncoding
 
         ' Returns any empty string if value to decrypt is empty
         If AString = String.Empty Then Return AString
@@ -131,7 +131,7 @@ Public Class twStringCrypto
             Loop
         End If
 
-        utf8 = New ASCIIEncoding
+        ascii = New ASCIIEncoding
 
         'Convert base64 String to byte array
         Dim dataToDecrypt() As Byte = Convert.FromBase64String(AString)
@@ -142,7 +142,7 @@ Public Class twStringCrypto
         Try
             msDecrypt = New MemoryStream
             Try
-                Dim DESDecrypt As ICryptoTransform = moDES.CreateDecryptor(utf8.GetBytes(sKey), utf8.GetBytes(sIV))
+                Dim DESDecrypt As ICryptoTransform = moDES.CreateDecryptor(ascii.GetBytes(sKey), ascii.GetBytes(sIV))
                 csDecrypt = New CryptoStream(msDecrypt, DESDecrypt, _
                                           CryptoStreamMode.Write)
 
@@ -157,11 +157,7 @@ Public Class twStringCrypto
                 ReDim dataToDecrypt(iLength - 1)
                 msDecrypt.Read(dataToDecrypt, 0, iLength)
 
-                Dim strResult As String
-
-                strResult = Encoding.UTF8.GetString(dataToDecrypt, 0, iLength)
-
-                Return strResult
+                Return Encoding.UTF8.GetString(dataToDecrypt, 0, iLength)
             Finally
                 csDecrypt.Close()
             End Try
@@ -308,12 +304,12 @@ Public Class twStringCrypto
             fsInput.Close()
         End Try
 
-        Dim fsEncrypted As New FileStream(sOutputFilename, _
+        Dim fsDecrypted As New FileStream(sOutputFilename, _
             FileMode.Create, FileAccess.Write)
-        fsEncrypted.Write(sInputData, 0, sInputData.Length)
+        fsDecrypted.Write(sInputData, 0, sInputData.Length)
 
         cryptostreamDecr.Close()
-        fsEncrypted.Close()
+        fsDecrypted.Close()
 
 
     End Sub
