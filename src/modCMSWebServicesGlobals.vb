@@ -30,16 +30,15 @@ Public Module modCMSWebServicesGlobals
         Dim sIntegratedSecurity As String = ""
         Dim sDatabase As String = ""
         Dim sServer As String = ""
-        Dim sProcessedCNString As String
         Dim sSqlCNString As String = ""
         Dim lLoop As Long
         Dim asSubParts As String()
 
-        asParts = (sCNString).Split(";"c)
+        asParts = sCNString.Split(";"c)
         'Assume Provider=SQLOLEDB
 
         For lLoop = 0 To asParts.Length() - 1
-            asSubParts = (asParts(CInt(lLoop))).Split(New Char() {"="c}, 2)
+            asSubParts = asParts(lLoop).Split(New Char() {"="c}, 2)
             Select Case asSubParts(0).Trim().ToUpper()
                 Case "INITIAL CATALOG"
                     sDatabase = asSubParts(1)
